@@ -143,7 +143,7 @@ Public Class ItemController : Inherits Controller
                                 ' item was not found. The item is still created, just without that
                                 ' link.
                                 If rzLink Is Nothing Then
-                                    If Me.LogLevel < LogLevel.OnlyDisplayErrors Then
+                                    If Me.LogLevel < LogLevel.Error Then
                                         Me.MessageLog.WriteLine("> Unable to create link to '" & zLinkedItem.Trim & "' - not found")
                                     End If
                                 Else
