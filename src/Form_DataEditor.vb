@@ -854,7 +854,7 @@ Public Class Form_DataEditor
         If UltraGrid1.Selected.Cells.Count = 0 Then Return False
 
         ' Paste needs text on the clipboard.
-        If Not Clipboard.GetDataObject().GetDataPresent(DataFormats.Text) Then Return False
+        If Not Clipboard.ContainsData(DataFormats.Text) Then Return False
 
         Return CanEditSelectedCells()
 

@@ -3,14 +3,12 @@ Namespace Infragistics.Win.UltraWinGrid
 
     ''' <summary>
     ''' A grid over a DataTable, shown by an unbound, read-only DataGridView whose cells hold the
-    ''' display texts. Editing uses an overlay control placed over the cell. Every new value, typed,
-    ''' pasted, cut, undone, redone or set from code, goes through CommitValue, which raises
+    ''' display texts. Editing uses an overlay control placed over the cell. Every new value (typed,
+    ''' pasted, cut, undone, redone or set from code) goes through CommitValue, which raises
     ''' BeforeCellUpdate and writes to the DataRow.
     ''' </summary>
     Public Class UltraGrid
         Inherits DataGridView
-
-        Private Const FILTER_GLYPH_WIDTH As Integer = 14
 
         Private mzTable As DataTable
         Private mzEditCell As UltraGridCell
@@ -21,10 +19,8 @@ Namespace Infragistics.Win.UltraWinGrid
         Private ReadOnly mzUndo As New Stack(Of List(Of CellChange))
         Private ReadOnly mzRedo As New Stack(Of List(Of CellChange))
 
-        ''' <summary>Raised before any new value is committed; Cancel keeps the old value.</summary>
         Public Event BeforeCellUpdate As EventHandler(Of BeforeCellUpdateEventArgs)
         Public Event DoubleClickCell As EventHandler(Of DoubleClickCellEventArgs)
-        ''' <summary>Raised after the user changes a column's filter from its header.</summary>
         Public Event AfterRowFilterChanged As EventHandler(Of AfterRowFilterChangedEventArgs)
 
         Public ReadOnly Property DisplayLayout As UltraGridLayout
@@ -56,38 +52,31 @@ Namespace Infragistics.Win.UltraWinGrid
             Set(ByVal rzValue As Object)
                 CloseEditor(False, True)
                 mzTable = DirectCast(rzValue, DataTable)
-                Bind()
-            End Set
-        End Property
-
-        Private Sub Bind()
-            Dim lzBand As UltraGridBand = DisplayLayout.Bands(0)
-            MyBase.Rows.Clear()
-            Columns.Clear()
-            lzBand.Columns.Clear()
-            lzBand.ColumnFilters.Clear()
-            mzUndo.Clear()
-            mzRedo.Clear()
-            mzSortColumn = Nothing
-            If mzTable Is Nothing Then Return
-            For Each lzDataColumn As DataColumn In mzTable.Columns
-                Dim lzColumn As New UltraGridColumn(Me, lzDataColumn)
-                Columns.Add(lzColumn.GridColumn)
-                lzBand.Columns.Add(lzColumn.Key, lzColumn)
-                lzBand.ColumnFilters.Add(lzColumn.Key, New ColumnFilter(lzColumn))
-            Next
-            For Each lzDataRow As DataRow In mzTable.Rows
-                If lzDataRow.RowState <> DataRowState.Deleted Then
+                Dim lzBand As UltraGridBand = DisplayLayout.Bands(0)
+                MyBase.Rows.Clear()
+                Columns.Clear()
+                lzBand.Columns.Clear()
+                lzBand.ColumnFilters.Clear()
+                mzUndo.Clear()
+                mzRedo.Clear()
+                mzSortColumn = Nothing
+                If mzTable Is Nothing Then Return
+                For Each lzDataColumn As DataColumn In mzTable.Columns
+                    Dim lzColumn As New UltraGridColumn(Me, lzDataColumn)
+                    Columns.Add(lzColumn.GridColumn)
+                    lzBand.Columns.Add(lzColumn.Key, lzColumn)
+                    lzBand.ColumnFilters.Add(lzColumn.Key, New ColumnFilter(lzColumn))
+                Next
+                For Each lzDataRow As DataRow In mzTable.Rows
+                    If lzDataRow.RowState = DataRowState.Deleted Then Continue For
                     Dim lzGridRow As DataGridViewRow = MyBase.Rows(MyBase.Rows.Add())
-                    Dim lzRow As New UltraGridRow(Me, lzDataRow, lzGridRow)
-                    lzGridRow.Tag = lzRow
-                    For Each lzCell As UltraGridCell In lzRow.Cells
+                    lzGridRow.Tag = New UltraGridRow(Me, lzDataRow, lzGridRow)
+                    For Each lzCell As UltraGridCell In DirectCast(lzGridRow.Tag, UltraGridRow).Cells
                         ShowValue(lzCell)
                     Next
-                End If
-            Next
-            AppearanceChanged(Me, EventArgs.Empty)
-        End Sub
+                Next
+            End Set
+        End Property
 
         Friend ReadOnly Property GridRows As DataGridViewRowCollection
             Get
@@ -97,12 +86,6 @@ Namespace Infragistics.Win.UltraWinGrid
 
         Friend Sub ShowValue(ByVal rzCell As UltraGridCell)
             rzCell.GridCell.Value = rzCell.Text
-        End Sub
-
-        Friend Sub ShowColumnValues(ByVal rzColumn As UltraGridColumn)
-            For Each lzRow As UltraGridRow In Rows
-                ShowValue(lzRow.Cells(rzColumn.Key))
-            Next
         End Sub
 
         Friend Function CellAt(ByVal rintRow As Integer, ByVal rintColumn As Integer) As UltraGridCell
@@ -117,7 +100,7 @@ Namespace Infragistics.Win.UltraWinGrid
         End Function
 
         ''' <summary>
-        ''' Converts rzNewValue to the column's type (blank becomes DBNull; throws when it cannot be
+        ''' Converts the value to the column's type (blank becomes DBNull; throws when it cannot be
         ''' converted), raises BeforeCellUpdate and, unless cancelled, writes it to the DataRow.
         ''' </summary>
         Friend Function CommitValue(ByVal rzCell As UltraGridCell, ByVal rzNewValue As Object) As Boolean
@@ -133,7 +116,7 @@ Namespace Infragistics.Win.UltraWinGrid
             Return True
         End Function
 
-        ''' <summary>Commits a batch of user changes as one undo step; failed conversions are reported together.</summary>
+        ''' <summary>Commits user changes as one undo step; values that cannot be converted are refused in one message.</summary>
         Private Sub CommitUserChanges(ByVal rzChanges As List(Of CellChange))
             Dim lzStep As New List(Of CellChange)
             Dim lstrErrors As String = ""
@@ -155,8 +138,9 @@ Namespace Infragistics.Win.UltraWinGrid
             If lstrErrors <> "" Then MessageBox.Show(Me, lstrErrors, "Invalid value", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Sub
 
-        ''' <summary>Moves the last step from one stack to the other, re-committing its old or new values.</summary>
+        ''' <summary>Moves the last step from one stack to the other, committing its old or new values again.</summary>
         Private Sub ApplyStep(ByVal rzFrom As Stack(Of List(Of CellChange)), ByVal rzTo As Stack(Of List(Of CellChange)), ByVal rblnUndo As Boolean)
+            CloseEditor(True, True)
             If rzFrom.Count = 0 Then Return
             Dim lzStep As List(Of CellChange) = rzFrom.Pop()
             For Each lzChange As CellChange In lzStep
@@ -175,28 +159,24 @@ Namespace Infragistics.Win.UltraWinGrid
             Return lzAppearance
         End Function
 
-        ''' <summary>Header styles follow the columns' header appearances; cell colours come from OnCellFormatting.</summary>
+        ''' <summary>Header cells take their column's header colours; cell colours come from OnCellFormatting.</summary>
         Private Sub AppearanceChanged(ByVal sender As Object, ByVal e As EventArgs)
             For Each lzColumn As UltraGridColumn In DisplayLayout.Bands(0).Columns
-                lzColumn.GridColumn.HeaderCell.Style.BackColor = lzColumn.Header.Appearance.BackColor
-                lzColumn.GridColumn.HeaderCell.Style.ForeColor = lzColumn.Header.Appearance.ForeColor
+                Dim lzAppearance As Appearance = lzColumn.Header.Appearance
+                lzColumn.GridColumn.HeaderCell.Style.BackColor = FirstColor(lzAppearance.BackColor, lzAppearance.BackColor2)
+                lzColumn.GridColumn.HeaderCell.Style.ForeColor = lzAppearance.ForeColor
             Next
             Invalidate()
         End Sub
 
+        ''' <summary>The band's RowSelectors and RowSizing win over the layout's unless Default.</summary>
         Friend Sub ApplyOverrides()
             Dim lzLayout As UltraGridOverride = DisplayLayout.Override
             Dim lzBand As UltraGridOverride = DisplayLayout.Bands(0).Override
             RowHeadersVisible = If(lzBand.RowSelectors = DefaultableBoolean.Default, lzLayout.RowSelectors, lzBand.RowSelectors) <> DefaultableBoolean.False
             AllowUserToResizeRows = If(lzBand.RowSizing = RowSizing.Default, lzLayout.RowSizing, lzBand.RowSizing) = RowSizing.Free
-            Dim lzSelect As SelectType = If(lzBand.SelectTypeCell = SelectType.Default, lzLayout.SelectTypeCell, lzBand.SelectTypeCell)
-            MultiSelect = lzSelect = SelectType.Default OrElse lzSelect = SelectType.Extended
+            MultiSelect = lzLayout.SelectTypeCell <> SelectType.None
         End Sub
-
-        Private Function FilteringAllowed() As Boolean
-            Dim lzBand As DefaultableBoolean = DisplayLayout.Bands(0).Override.AllowRowFiltering
-            Return If(lzBand = DefaultableBoolean.Default, DisplayLayout.Override.AllowRowFiltering, lzBand) = DefaultableBoolean.True
-        End Function
 
         Private Shared Function FirstColor(ByVal ParamArray rzColors As Color()) As Color
             For Each lzColor As Color In rzColors
@@ -213,29 +193,6 @@ Namespace Infragistics.Win.UltraWinGrid
             Dim lzFore As Color = FirstColor(lzCell.Appearance.ForeColor, lzCell.Row.CellAppearance.ForeColor, lzCell.Column.CellAppearance.ForeColor)
             If Not lzBack.IsEmpty Then e.CellStyle.BackColor = lzBack
             If Not lzFore.IsEmpty Then e.CellStyle.ForeColor = lzFore
-        End Sub
-
-        ''' <summary>Header cells: a BackColor to BackColor2 gradient when both are set, and the filter glyph.</summary>
-        Protected Overrides Sub OnCellPainting(ByVal e As DataGridViewCellPaintingEventArgs)
-            MyBase.OnCellPainting(e)
-            If e.Handled OrElse e.RowIndex <> -1 OrElse e.ColumnIndex < 0 Then Return
-            Dim lzAppearance As Appearance = DisplayLayout.Bands(0).Columns(e.ColumnIndex).Header.Appearance
-            Dim lzParts As DataGridViewPaintParts = DataGridViewPaintParts.All
-            If Not lzAppearance.BackColor.IsEmpty AndAlso Not lzAppearance.BackColor2.IsEmpty Then
-                Using lzBrush As New Drawing2D.LinearGradientBrush(e.CellBounds, lzAppearance.BackColor, lzAppearance.BackColor2, Drawing2D.LinearGradientMode.ForwardDiagonal)
-                    e.Graphics.FillRectangle(lzBrush, e.CellBounds)
-                End Using
-                lzParts = lzParts And Not DataGridViewPaintParts.Background
-            End If
-            e.Paint(e.ClipBounds, lzParts)
-            If FilteringAllowed() Then
-                Dim liX As Integer = e.CellBounds.Right - FILTER_GLYPH_WIDTH + 3
-                Dim liY As Integer = e.CellBounds.Top + e.CellBounds.Height \ 2 - 2
-                Using lzBrush As New SolidBrush(FirstColor(lzAppearance.ForeColor, e.CellStyle.ForeColor))
-                    e.Graphics.FillPolygon(lzBrush, {New Point(liX, liY), New Point(liX + 8, liY), New Point(liX + 4, liY + 5)})
-                End Using
-            End If
-            e.Handled = True
         End Sub
 
 #End Region
@@ -255,26 +212,33 @@ Namespace Infragistics.Win.UltraWinGrid
             End Get
         End Property
 
-        ''' <summary>The selected cells ordered by row, then by column display position.</summary>
+        ''' <summary>The DataGridView's selected cells, ordered by row and then by column.</summary>
         Friend Function SelectedGridCells() As List(Of UltraGridCell)
             Dim lzCells As New List(Of UltraGridCell)
             For Each lzGridCell As DataGridViewCell In SelectedCells
                 lzCells.Add(CellAt(lzGridCell.RowIndex, lzGridCell.ColumnIndex))
             Next
-            lzCells.Sort(Function(rzA, rzB) If(rzA.Row Is rzB.Row, rzA.Column.GridColumn.DisplayIndex - rzB.Column.GridColumn.DisplayIndex, rzA.Row.GridRow.Index - rzB.Row.GridRow.Index))
+            lzCells.Sort(Function(rzA, rzB) If(rzA.Row Is rzB.Row, rzA.Column.GridColumn.Index - rzB.Column.GridColumn.Index, rzA.Row.GridRow.Index - rzB.Row.GridRow.Index))
             Return lzCells
         End Function
 
-        ''' <summary>An editor over the overlay control while rzCell is being edited; an EditorWithMask where the column has MaskInput.</summary>
+        ''' <summary>Works on the overlay control while rzCell is edited; an EditorWithMask where the column has MaskInput.</summary>
         Friend Function EditorFor(ByVal rzCell As UltraGridCell) As EmbeddableEditorBase
             Dim lzControl As Control = If(rzCell Is mzEditCell, mzEditor, Nothing)
             If rzCell.Column.MaskInput <> "" Then Return New EditorWithMask(lzControl)
             Return New EmbeddableEditorBase(lzControl)
         End Function
 
+        ''' <summary>While editing, Cut, Copy and Paste act on the editor's text.</summary>
         Public Sub PerformAction(ByVal rzAction As UltraGridAction)
             If mzEditor IsNot Nothing AndAlso rzAction >= UltraGridAction.Cut AndAlso rzAction <= UltraGridAction.Paste Then
-                EditorClipboardAction(rzAction)
+                Dim lzEditor As EmbeddableEditorBase = EditorFor(mzEditCell)
+                If rzAction = UltraGridAction.Paste Then
+                    If Clipboard.ContainsText() Then lzEditor.SelectedText = Clipboard.GetText()
+                ElseIf lzEditor.SelectionLength > 0 Then
+                    Clipboard.SetText(lzEditor.SelectedText)
+                    If rzAction = UltraGridAction.Cut Then lzEditor.SelectedText = ""
+                End If
                 Return
             End If
             Select Case rzAction
@@ -296,10 +260,8 @@ Namespace Infragistics.Win.UltraWinGrid
                 Case UltraGridAction.Paste
                     PasteCells()
                 Case UltraGridAction.Undo
-                    CloseEditor(True, True)
                     ApplyStep(mzUndo, mzRedo, True)
                 Case UltraGridAction.Redo
-                    CloseEditor(True, True)
                     ApplyStep(mzRedo, mzUndo, False)
             End Select
         End Sub
@@ -311,8 +273,15 @@ Namespace Infragistics.Win.UltraWinGrid
             CloseEditor(True, True)
             Dim lzColumn As UltraGridColumn = lzCell.Column
             Dim lzBounds As Rectangle = GetCellDisplayRectangle(lzCell.GridCell.ColumnIndex, lzCell.GridCell.RowIndex, False)
+            If lzBounds.Width = 0 OrElse lzBounds.Right > ClientSize.Width Then
+                ScrollColumnIntoView(lzCell.GridCell.ColumnIndex)
+                lzBounds = GetCellDisplayRectangle(lzCell.GridCell.ColumnIndex, lzCell.GridCell.RowIndex, False)
+            End If
+            If lzBounds.Width = 0 OrElse lzBounds.Height = 0 Then Return
             If lzColumn.ValueList IsNot Nothing Then
-                Dim lzCombo As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDown, .Font = Font}
+                ' Its own BindingContext: under Mono, a list control added without one makes the
+                ' form create one, and the DataGridView then rebinds and resets its current cell.
+                Dim lzCombo As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDown, .Font = Font, .BindingContext = New BindingContext}
                 For Each lzItem As ValueListItem In lzColumn.ValueList.SortedItems()
                     lzCombo.Items.Add(lzItem.DisplayText)
                 Next
@@ -322,7 +291,6 @@ Namespace Infragistics.Win.UltraWinGrid
                 Dim lzText As New TextBox With {.BorderStyle = System.Windows.Forms.BorderStyle.None, .Font = Font}
                 If lzColumn.CellMultiLine = DefaultableBoolean.True Then
                     lzText.Multiline = True
-                    lzText.WordWrap = True
                     If lzColumn.VertScrollBar Then lzText.ScrollBars = ScrollBars.Vertical
                     lzBounds.Height = Math.Max(lzBounds.Height, Math.Min(Font.Height * 5, ClientSize.Height - lzBounds.Top))
                 End If
@@ -332,52 +300,65 @@ Namespace Infragistics.Win.UltraWinGrid
             mzEditor.Text = lzCell.Text
             mzEditor.Bounds = lzBounds
             Controls.Add(mzEditor)
-            mzEditor.BringToFront()
             AddHandler mzEditor.Leave, AddressOf EditorLeave
             AddHandler mzEditor.KeyDown, AddressOf EditorKeyDown
             mzEditor.Focus()
+            CObj(mzEditor).SelectAll()
             If TypeOf mzEditor Is ComboBox Then DirectCast(mzEditor, ComboBox).DroppedDown = True
         End Sub
 
-        ''' <summary>Under Mono, Enter and Escape reach the editor instead of ProcessCmdKey.</summary>
-        Private Sub EditorKeyDown(ByVal sender As Object, ByVal e As KeyEventArgs)
-            If e.KeyData = Keys.Enter OrElse e.KeyData = Keys.Escape Then
-                e.SuppressKeyPress = True
-                e.Handled = ProcessCmdKey(Nothing, e.KeyData)
-            End If
+        ''' <summary>
+        ''' Scrolls so the column is the first one shown. Mono's DataGridView follows only a scroll
+        ''' bar Scroll event (its own scrolling to the current cell can leave the cell out of view,
+        ''' and a zero-width editor hangs Mono), so the event is raised as a drag would raise it.
+        ''' </summary>
+        Private Sub ScrollColumnIntoView(ByVal rintColumnIndex As Integer)
+            If Not HorizontalScrollBar.Visible Then Return
+            Dim lzColumn As DataGridViewColumn = Columns(rintColumnIndex)
+            Dim liOld As Integer = HorizontalScrollBar.Value
+            HorizontalScrollBar.Value = Math.Min(HorizontalScrollBar.Maximum, Columns.Cast(Of DataGridViewColumn).Where( _
+                Function(rzOther) rzOther.Visible AndAlso rzOther.DisplayIndex < lzColumn.DisplayIndex).Sum(Function(rzOther) rzOther.Width))
+            GetType(ScrollBar).GetMethod("OnScroll", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(HorizontalScrollBar, _
+                {New ScrollEventArgs(ScrollEventType.ThumbPosition, liOld, HorizontalScrollBar.Value, ScrollOrientation.HorizontalScroll)})
         End Sub
 
         Private Sub EditorLeave(ByVal sender As Object, ByVal e As EventArgs)
             CloseEditor(True, False)
         End Sub
 
+        ''' <summary>Under Mono, Enter and Escape reach the editor's KeyDown rather than ProcessCmdKey.</summary>
+        Private Sub EditorKeyDown(ByVal sender As Object, ByVal e As KeyEventArgs)
+            If (e.KeyData = Keys.Enter OrElse e.KeyData = Keys.Escape) AndAlso Not ListOpen Then
+                e.SuppressKeyPress = True
+                ProcessCmdKey(Nothing, e.KeyData)
+            End If
+        End Sub
+
+        ''' <summary>While the editor's list is open, Enter and Escape belong to the list.</summary>
+        Private ReadOnly Property ListOpen As Boolean
+            Get
+                Return TypeOf mzEditor Is ComboBox AndAlso DirectCast(mzEditor, ComboBox).DroppedDown
+            End Get
+        End Property
+
         ''' <summary>
-        ''' Removes the overlay editor and, when rblnCommit is set and the text changed, commits it as
-        ''' one undo step. rblnRefocus gives the focus back to the grid if the editor had it.
+        ''' Removes the overlay editor and, with rblnCommit, commits its text if changed.
+        ''' rblnRefocus gives the focus back to the grid if the editor had it.
         ''' </summary>
         Private Sub CloseEditor(ByVal rblnCommit As Boolean, ByVal rblnRefocus As Boolean)
             If mzEditor Is Nothing Then Return
             Dim lzEditor As Control = mzEditor
             Dim lzCell As UltraGridCell = mzEditCell
             Dim lblnFocused As Boolean = lzEditor.ContainsFocus
+            Dim lstrText As String = lzEditor.Text
             RemoveHandler lzEditor.Leave, AddressOf EditorLeave
             mzEditor = Nothing
             mzEditCell = Nothing
             Controls.Remove(lzEditor)
             lzEditor.Dispose()
             If rblnRefocus AndAlso lblnFocused Then Focus()
-            If rblnCommit AndAlso lzEditor.Text <> lzCell.Text Then
-                CommitUserChanges(New List(Of CellChange) From {New CellChange(lzCell, lzEditor.Text)})
-            End If
-        End Sub
-
-        Private Sub EditorClipboardAction(ByVal rzAction As UltraGridAction)
-            Dim lzEditor As EmbeddableEditorBase = EditorFor(mzEditCell)
-            If rzAction = UltraGridAction.Paste Then
-                If Clipboard.ContainsText() Then lzEditor.SelectedText = Clipboard.GetText()
-            ElseIf lzEditor.SelectionLength > 0 Then
-                Clipboard.SetText(lzEditor.SelectedText)
-                If rzAction = UltraGridAction.Cut Then lzEditor.SelectedText = ""
+            If rblnCommit AndAlso lstrText <> lzCell.Text Then
+                CommitUserChanges(New List(Of CellChange) From {New CellChange(lzCell, lstrText)})
             End If
         End Sub
 
@@ -395,7 +376,7 @@ Namespace Infragistics.Win.UltraWinGrid
             Next
         End Sub
 
-        ''' <summary>Selected cell texts: tab between cells of a row, a line break between rows.</summary>
+        ''' <summary>Selected cell texts: a tab between cells of a row, a line break between rows.</summary>
         Private Sub CopyCells()
             Dim lzText As New System.Text.StringBuilder
             Dim lzLastRow As UltraGridRow = Nothing
@@ -408,8 +389,8 @@ Namespace Infragistics.Win.UltraWinGrid
         End Sub
 
         ''' <summary>
-        ''' Pastes clipboard lines and tabs into the visible cells from the top-left selected cell.
-        ''' A single value fills every selected cell. Read-only cells are skipped.
+        ''' Pastes clipboard lines and tabs into the visible cells from the top-left selected cell; a
+        ''' single value fills every selected cell. Read-only cells are skipped.
         ''' </summary>
         Private Sub PasteCells()
             If Not Clipboard.ContainsText() Then Return
@@ -427,23 +408,16 @@ Namespace Infragistics.Win.UltraWinGrid
                 For Each lzRow As UltraGridRow In Rows
                     If lzRow.GridRow.Visible Then lzRows.Add(lzRow)
                 Next
-                Dim lzColumns As New List(Of UltraGridColumn)
-                For Each lzGridColumn As DataGridViewColumn In Columns
-                    If lzGridColumn.Visible Then lzColumns.Add(DisplayLayout.Bands(0).Columns(lzGridColumn.Index))
-                Next
-                lzColumns.Sort(Function(rzA, rzB) rzA.GridColumn.DisplayIndex - rzB.GridColumn.DisplayIndex)
-                Dim liTop As Integer = Integer.MaxValue
+                Dim liTop As Integer = lzRows.IndexOf(lzSelected(0).Row)
+                If liTop < 0 Then Return
                 Dim liLeft As Integer = Integer.MaxValue
                 For Each lzCell As UltraGridCell In lzSelected
-                    liTop = Math.Min(liTop, lzRows.IndexOf(lzCell.Row))
-                    liLeft = Math.Min(liLeft, lzColumns.IndexOf(lzCell.Column))
+                    liLeft = Math.Min(liLeft, lzCell.GridCell.ColumnIndex)
                 Next
-                For liLine As Integer = 0 To lzLines.Length - 1
+                For liLine As Integer = 0 To Math.Min(lzLines.Length, lzRows.Count - liTop) - 1
                     Dim lzValues As String() = lzLines(liLine).Split(CChar(vbTab))
-                    For liValue As Integer = 0 To lzValues.Length - 1
-                        If liTop + liLine < lzRows.Count AndAlso liLeft + liValue < lzColumns.Count Then
-                            lzTargets.Add(New CellChange(lzRows(liTop + liLine).Cells(lzColumns(liLeft + liValue).Key), lzValues(liValue)))
-                        End If
+                    For liValue As Integer = 0 To Math.Min(lzValues.Length, Columns.Count - liLeft) - 1
+                        lzTargets.Add(New CellChange(lzRows(liTop + liLine).Cells(liLeft + liValue), lzValues(liValue)))
                     Next
                 Next
             End If
@@ -455,7 +429,7 @@ Namespace Infragistics.Win.UltraWinGrid
 
 #Region " Sorting and filtering "
 
-        ''' <summary>Sorts by the column; sorting again by the same column reverses the order. Blanks sort first.</summary>
+        ''' <summary>Sorts by the column, blanks first; sorting by the same column again reverses the order.</summary>
         Private Sub SortBy(ByVal rzColumn As UltraGridColumn)
             CloseEditor(True, True)
             mblnSortDescending = rzColumn Is mzSortColumn AndAlso Not mblnSortDescending
@@ -465,7 +439,7 @@ Namespace Infragistics.Win.UltraWinGrid
                 Function(rzX, rzY)
                     Dim lzX As Object = DirectCast(DirectCast(rzX, DataGridViewRow).Tag, UltraGridRow).Cells(rzColumn.Key).Value
                     Dim lzY As Object = DirectCast(DirectCast(rzY, DataGridViewRow).Tag, UltraGridRow).Cells(rzColumn.Key).Value
-                    If TypeOf lzX Is DBNull OrElse TypeOf lzY Is DBNull Then Return liSign * ((TypeOf lzY Is DBNull).CompareTo(TypeOf lzX Is DBNull))
+                    If TypeOf lzX Is DBNull OrElse TypeOf lzY Is DBNull Then Return liSign * (TypeOf lzY Is DBNull).CompareTo(TypeOf lzX Is DBNull)
                     Return liSign * Comparer.Default.Compare(lzX, lzY)
                 End Function))
             For Each lzGridColumn As DataGridViewColumn In Columns
@@ -475,25 +449,23 @@ Namespace Infragistics.Win.UltraWinGrid
         End Sub
 
         ''' <summary>
-        ''' Opens the filter menu under the column's header: "(All)" and the column's distinct cell
-        ''' texts ("(Blanks)" for empty). Choosing one sets the filter and raises AfterRowFilterChanged.
+        ''' Opens the filter menu under the column header: "(All)" and the column's distinct cell texts
+        ''' ("(Blanks)" for empty). Choosing one sets the filter and raises AfterRowFilterChanged.
         ''' </summary>
         Public Function ShowFilterDropDown(ByVal rzColumn As UltraGridColumn) As ContextMenuStrip
             CloseEditor(True, True)
             Dim lzFilter As ColumnFilter = DisplayLayout.Bands(0).ColumnFilters(rzColumn.Key)
             Dim lstrCurrent As String = If(lzFilter.FilterConditions.Count = 0, Nothing, lzFilter.FilterConditions(0).CompareText)
-            Dim lzTexts As New SortedSet(Of String)(StringComparer.CurrentCulture)
+            Dim lzChoices As New SortedSet(Of String)(StringComparer.CurrentCulture)
             For Each lzRow As UltraGridRow In Rows
-                lzTexts.Add(lzRow.Cells(rzColumn.Key).Text)
+                lzChoices.Add(lzRow.Cells(rzColumn.Key).Text)
             Next
             If mzFilterMenu IsNot Nothing Then mzFilterMenu.Dispose()
             mzFilterMenu = New ContextMenuStrip
-            Dim lzChoices As New List(Of String) From {Nothing}
-            lzChoices.AddRange(lzTexts)
-            For Each lstrChoice As String In lzChoices
+            For Each lstrChoice As String In (New String() {Nothing}).Concat(lzChoices)
                 Dim lstrText As String = lstrChoice
                 Dim lzItem As New ToolStripMenuItem(If(lstrText Is Nothing, "(All)", If(lstrText = "", "(Blanks)", lstrText)))
-                lzItem.Checked = (lstrText Is Nothing AndAlso lstrCurrent Is Nothing) OrElse (lstrText IsNot Nothing AndAlso String.Equals(lstrText, lstrCurrent))
+                lzItem.Checked = String.Equals(lstrText, lstrCurrent)
                 AddHandler lzItem.Click, Sub(rzSender As Object, rzArgs As EventArgs) SetFilter(lzFilter, lstrText)
                 mzFilterMenu.Items.Add(lzItem)
             Next
@@ -525,9 +497,11 @@ Namespace Infragistics.Win.UltraWinGrid
 
 #Region " Keyboard and mouse "
 
-        ''' <summary>Enter goes to KeyDown (also from the editor), and the grid does not move by itself; Escape cancels an edit.</summary>
+        ''' <summary>Enter goes to KeyDown, also from the editor; Escape cancels an edit.</summary>
         Protected Overrides Function ProcessCmdKey(ByRef rzMsg As Message, ByVal rzKeyData As Keys) As Boolean
-            If rzKeyData = Keys.Enter Then
+            If ListOpen Then
+                Return MyBase.ProcessCmdKey(rzMsg, rzKeyData)
+            ElseIf rzKeyData = Keys.Enter Then
                 OnKeyDown(New KeyEventArgs(rzKeyData))
                 Return True
             ElseIf rzKeyData = Keys.Escape AndAlso mzEditor IsNot Nothing Then
@@ -537,6 +511,7 @@ Namespace Infragistics.Win.UltraWinGrid
             Return MyBase.ProcessCmdKey(rzMsg, rzKeyData)
         End Function
 
+        ''' <summary>Mono's DataGridView would also move down on Enter after KeyDown; the KeyDown handlers decide instead.</summary>
         Protected Overrides Function ProcessDataGridViewKey(ByVal e As KeyEventArgs) As Boolean
             If e.KeyCode = Keys.Enter Then Return True
             Return MyBase.ProcessDataGridViewKey(e)
@@ -580,12 +555,12 @@ Namespace Infragistics.Win.UltraWinGrid
             End If
         End Sub
 
-        ''' <summary>With filtering on, a right-click or a click on the glyph opens the filter menu; else SortMulti sorts.</summary>
+        ''' <summary>A right-click opens the filter menu when filtering is allowed; a left-click sorts under SortMulti.</summary>
         Protected Overrides Sub OnColumnHeaderMouseClick(ByVal e As DataGridViewCellMouseEventArgs)
             MyBase.OnColumnHeaderMouseClick(e)
             If e.ColumnIndex < 0 Then Return
             Dim lzColumn As UltraGridColumn = DisplayLayout.Bands(0).Columns(e.ColumnIndex)
-            If FilteringAllowed() AndAlso (e.Button = MouseButtons.Right OrElse e.X >= lzColumn.Width - FILTER_GLYPH_WIDTH) Then
+            If e.Button = MouseButtons.Right AndAlso DisplayLayout.Override.AllowRowFiltering = DefaultableBoolean.True Then
                 ShowFilterDropDown(lzColumn)
             ElseIf e.Button = MouseButtons.Left AndAlso DisplayLayout.Override.HeaderClickAction = HeaderClickAction.SortMulti Then
                 SortBy(lzColumn)
@@ -596,7 +571,7 @@ Namespace Infragistics.Win.UltraWinGrid
 
     End Class
 
-    ''' <summary>One cell's change: its value before and after, kept for undo and redo.</summary>
+    ''' <summary>One cell's change, kept for undo and redo.</summary>
     Friend Class CellChange
 
         Public ReadOnly Cell As UltraGridCell

@@ -22,7 +22,6 @@ Namespace Infragistics.Win.UltraWinGrid
     Public Enum SelectType
         [Default]
         None
-        [Single]
         Extended
     End Enum
 
@@ -31,13 +30,11 @@ Namespace Infragistics.Win.UltraWinGrid
     End Enum
 
     Public Enum AllowAddNew
-        [Default]
         No
     End Enum
 
     <Flags()>
     Public Enum AllowMultiCellOperation
-        None = 0
         Copy = 1
         Cut = 2
         Delete = 4
@@ -47,7 +44,6 @@ Namespace Infragistics.Win.UltraWinGrid
     End Enum
 
     Public Enum AllowRowSummaries
-        [Default]
         [False]
     End Enum
 
@@ -119,8 +115,8 @@ Namespace Infragistics.Win.UltraWinGrid
     End Class
 
     ''' <summary>
-    ''' Behaviour and style settings for the whole layout or for one band; a band's setting wins
-    ''' unless it is Default. RowSelectors, RowSizing and SelectTypeCell take effect at once.
+    ''' Behaviour and style settings of the layout or of the band. RowSelectors, RowSizing and
+    ''' SelectTypeCell take effect at once; the others are read when the user acts, or only style.
     ''' </summary>
     Public Class UltraGridOverride
 
@@ -266,7 +262,9 @@ Namespace Infragistics.Win.UltraWinGrid
             End Get
             Set(ByVal rstrValue As String)
                 mstrFormat = If(rstrValue, "")
-                Grid.ShowColumnValues(Me)
+                For Each lzRow As UltraGridRow In Grid.Rows
+                    Grid.ShowValue(lzRow.Cells(Key))
+                Next
             End Set
         End Property
 
@@ -291,7 +289,7 @@ Namespace Infragistics.Win.UltraWinGrid
 
         ''' <summary>Fits the width to the header and to every line of the visible rows' cell texts.</summary>
         Public Sub PerformAutoResize(ByVal rzType As PerformAutoSizeType, ByVal rzOptions As AutoResizeColumnWidthOptions)
-            Dim liWidth As Integer = TextRenderer.MeasureText(Header.Caption, If(Grid.ColumnHeadersDefaultCellStyle.Font, Grid.Font)).Width + 28
+            Dim liWidth As Integer = TextRenderer.MeasureText(Header.Caption, If(Grid.ColumnHeadersDefaultCellStyle.Font, Grid.Font)).Width + 20
             For Each lzRow As UltraGridRow In Grid.Rows
                 If lzRow.GridRow.Visible Then
                     For Each lstrLine As String In lzRow.Cells(Key).Text.Split(CChar(vbLf))
