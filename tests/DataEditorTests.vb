@@ -135,6 +135,29 @@ Public Class DataEditorTests
     End Sub
 
     <Fact>
+    Public Sub EditMenu_OffersOnlyWhatAppliesAndPastesAndUndoes()
+        mzGrid.Selected.Cells.Add(Row(0).Cells("FLD:A$CIOBJID"))
+        Clipboard.SetText("Initech")
+        Assert.True(ClickMenu("EditToolStripMenuItem", "CopyToolStripMenuItem1"))
+        Assert.Equal("CI:000001", Clipboard.GetText())
+        Assert.False(ClickMenu("EditToolStripMenuItem", "CutToolStripMenuItem1"))
+        Assert.False(ClickMenu("EditToolStripMenuItem", "PasteToolStripMenuItem1"))
+
+        Dim lzName As UltraGridCell = Row(1).Cells("FLD:A$CINAME")
+        mzGrid.Selected.Cells.Clear()
+        mzGrid.Selected.Cells.Add(lzName)
+        Clipboard.Clear()
+        Assert.False(ClickMenu("EditToolStripMenuItem", "PasteToolStripMenuItem1"))
+        Clipboard.SetText("Initech")
+        Assert.True(ClickMenu("EditToolStripMenuItem", "PasteToolStripMenuItem1"))
+        Assert.Equal("Initech", lzName.Text)
+        Assert.Equal("Globex", lzName.Tag)
+        ClickMenu("EditToolStripMenuItem", "UndoToolStripMenuItem")
+        Assert.Equal("Globex", lzName.Text)
+        Assert.Null(lzName.Tag)
+    End Sub
+
+    <Fact>
     Public Sub Job13_FilteredHeaderTurnsGreenUntilFiltersAreRemoved()
         Dim lzColumn As UltraGridColumn = Column("FLD:U$PRIORITY")
         mzGrid.ShowFilterDropDown(lzColumn).Items.Cast(Of ToolStripItem).Single(Function(rzItem) rzItem.Text = "High").PerformClick()

@@ -46,11 +46,17 @@ Public Class DataLoaderTests
         Assert.Equal("STA:DRAFT", GetItem("CI:000007").Fields("FLD:O$CISTATUS").Value)
 
         ' The first failed row stops the run, unless the box is ticked.
-        Dim lstrRows As String = mstrCustomers & "Bad,Nowhere" & vbCrLf & "Hooli" & vbCrLf
-        Assert.EndsWith("> LOAD FAILED" & vbCrLf, RunDataLoader(lstrRows, False))
+        Dim lstrRows As String = mstrCustomers & "Bad,,,,,,,,,,,,,Widget|Colour=Red" & vbCrLf & "Hooli" & vbCrLf
+        lstrLog = RunDataLoader(lstrRows, False)
+        Assert.Contains("> Unable to create link to 'Widget|Colour=Red' - Invalid field 'Colour' specified", lstrLog)
+        Assert.EndsWith("> LOAD FAILED" & vbCrLf, lstrLog)
         Assert.Null(GetItem("CI:000008"))
         Assert.EndsWith("> LOAD FAILED" & vbCrLf, RunDataLoader(lstrRows, False, rblnContinue:=True))
         Assert.Equal("Hooli", GetItem("CI:000008").Fields("FLD:A$CINAME").Value)
+
+        ' A versionable type's items are loaded as stems.
+        RunDataLoader("$$ITEM,TYP:PRODUCT" & vbCrLf & "Name,Bucket" & vbCrLf & "Doohickey,Main", False)
+        Assert.Equal(CIObject.CIObjectType.CIStem, GetItem("CI:000009").ObjType)
     End Sub
 
     <Fact>
@@ -96,6 +102,20 @@ Public Class DataLoaderTests
         Dim lzForm As Form_DataLoader = OpenForm(Of Form_DataLoader)()
         FindControl(Of Button)(lzForm, "cmdClearLog").PerformClick()
         Assert.Equal("", FindControl(Of TextBox)(lzForm, "txtMessages").Text)
+    End Sub
+
+    <Fact>
+    Public Sub MessageLog_ShowsLinesAfterTheAutoFlushCountOrAFlush()
+        Dim lzBox As New TextBox
+        Dim lzLog As New MessageLog(lzBox, 2)
+        lzLog.WriteLine("one")
+        lzLog.WriteLine("two")
+        Assert.Equal("", lzBox.Text)
+        lzLog.WriteLine("three")
+        Assert.Equal("one" & vbCrLf & "two" & vbCrLf & "three" & vbCrLf, lzBox.Text)
+        lzLog.WriteLine("four")
+        lzLog.Flush()
+        Assert.EndsWith("three" & vbCrLf & "four" & vbCrLf, lzBox.Text)
     End Sub
 
     <Fact>

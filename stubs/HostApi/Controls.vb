@@ -121,6 +121,7 @@ Namespace ZalvaRen.Cimera.Controls
                 lzForm.Controls.Add(lzText)
                 lzForm.Controls.Add(lzOK)
                 lzForm.AcceptButton = lzOK
+                lzForm.ActiveControl = lzOK
                 lzForm.ShowDialog()
             End Using
         End Sub
