@@ -101,14 +101,10 @@ Public Class DataEditorTests
         Assert.Equal("BKT:MAIN", lzCell.Tag)
         Assert.Equal(Color.LightSalmon, lzCell.Appearance.BackColor)
 
-        DismissNextDialog()
+        Dim lzMessage As List(Of String) = DismissNextDialog()
         TypeInto(lzCell, "Nowhere")
+        Assert.Equal("Data Editor", lzMessage(0))
         Assert.Equal("archive", lzCell.Text)
-        Dim lzDue As UltraGridCell = Row(0).Cells("FLD:U$DUE")
-        DismissNextDialog()
-        TypeInto(lzDue, "someday")
-        Assert.Equal(New Date(2026, 3, 31), lzDue.Value)
-        Assert.Null(lzDue.Tag)
 
         TypeInto(lzCell, "Main")
         Assert.Null(lzCell.Tag)

@@ -102,6 +102,12 @@ Public Class DataLoaderTests
         Dim lzForm As Form_DataLoader = OpenForm(Of Form_DataLoader)()
         FindControl(Of Button)(lzForm, "cmdClearLog").PerformClick()
         Assert.Equal("", FindControl(Of TextBox)(lzForm, "txtMessages").Text)
+
+        ' The base type has no life cycle, so creating one fails unexpectedly: the error dialog.
+        Dim lzDialog As List(Of String) = DismissNextDialog()
+        RunDataLoader("$$ITEM,Base Item" & vbCrLf & "Name,Bucket" & vbCrLf & "Thing,BKT:MAIN", True)
+        Assert.Equal("Error", lzDialog(0))
+        Assert.StartsWith("Unexpected Error in DataLoader Form_DataLoader" & vbCrLf & "Code: 8", lzDialog(1))
     End Sub
 
     <Fact>

@@ -50,17 +50,22 @@ Public Module TestSupport
     End Function
 
     ''' <summary>
-    ''' Closes the next modal dialog (a message box) once it is up, so no test waits on it.
+    ''' Closes the next modal dialog (a message box or the error dialog) once it is up, so no test
+    ''' waits on it. The list receives the dialog's title and its controls' texts.
     ''' </summary>
-    Public Sub DismissNextDialog()
+    Public Function DismissNextDialog() As List(Of String)
+        Dim lzSeen As New List(Of String)
         Dim lzTimer As New Timer With {.Interval = 200}
         AddHandler lzTimer.Tick, Sub()
                                      For Each lzForm As Form In Application.OpenForms.Cast(Of Form).Where(Function(rzForm) rzForm.Modal).ToArray
                                          lzTimer.Stop()
+                                         lzSeen.Add(lzForm.Text)
+                                         lzSeen.AddRange(lzForm.Controls.Cast(Of Control).Select(Function(rzControl) rzControl.Text))
                                          lzForm.Close()
                                      Next
                                  End Sub
         lzTimer.Start()
-    End Sub
+        Return lzSeen
+    End Function
 
 End Module

@@ -45,33 +45,11 @@ Namespace ZalvaRen.Cimera.Controls
     ''' The items selected in the host, 1-based.
     ''' </summary>
     Public Class CimeraObjects
-        Implements IEnumerable(Of CIObject)
+        Inherits CimeraCollection(Of CIObject)
 
-        Private mzObjects As New List(Of CIObject)
-
-        Public Sub Add(ByVal rzCI As CIObject)
-            mzObjects.Add(rzCI)
+        Public Overloads Sub Add(ByVal rzCI As CIObject)
+            MyBase.Add(rzCI.ObjectID, rzCI)
         End Sub
-
-        Default Public ReadOnly Property Item(ByVal rintIndex As Integer) As CIObject
-            Get
-                Return mzObjects(rintIndex - 1)
-            End Get
-        End Property
-
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return mzObjects.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator(Of CIObject) Implements IEnumerable(Of CIObject).GetEnumerator
-            Return mzObjects.GetEnumerator
-        End Function
-
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return mzObjects.GetEnumerator
-        End Function
     End Class
 
     ''' <summary>
