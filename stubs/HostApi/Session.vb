@@ -67,7 +67,6 @@ Namespace ZalvaRen.Cimera.Common
 
             Dim lstrNow As String = New CimeraDateTime(Now, CimeraDateTime.TimeZoneMode.ServerLocal).ToString
             rzCI.SetValue("FLD:A$CIOBJID", "CI:" & mintNextItem.ToString("000000"))
-            rzCI.SetValue("FLD:O$CITYPE", rzCI.CIType)
             rzCI.SetValue("FLD:A$CICREATED", lstrNow)
             rzCI.SetValue("FLD:A$CIUPDATED", lstrNow)
             If rzCI.ObjType = CIObject.CIObjectType.NonVersionableCI AndAlso rzCI.GetValue("FLD:O$CISTATUS") = "" Then

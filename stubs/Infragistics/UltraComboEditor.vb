@@ -3,15 +3,13 @@ Namespace Infragistics.Win.UltraWinEditors
 
     ''' <summary>
     ''' A drop-down list whose entries come from its ValueList; Value is the selected entry's data
-    ''' value as added. Text set before a matching entry exists is kept and selected once that entry
-    ''' is added. Between BeginInit and EndInit the list is not refilled.
+    ''' value as added. Between BeginInit and EndInit the list is not refilled.
     ''' </summary>
     Public Class UltraComboEditor
         Inherits ComboBox
         Implements System.ComponentModel.ISupportInitialize
 
         Private mintInitDepth As Integer
-        Private mstrWantedText As String
 
         Public ReadOnly Property ValueList As New ValueList
 
@@ -29,16 +27,6 @@ Namespace Infragistics.Win.UltraWinEditors
             End Get
         End Property
 
-        Public Overrides Property Text As String
-            Get
-                Return MyBase.Text
-            End Get
-            Set(ByVal rstrValue As String)
-                mstrWantedText = rstrValue
-                SelectWantedText()
-            End Set
-        End Property
-
         Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
             mintInitDepth += 1
         End Sub
@@ -46,11 +34,6 @@ Namespace Infragistics.Win.UltraWinEditors
         Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
             mintInitDepth = Math.Max(0, mintInitDepth - 1)
             If mintInitDepth = 0 Then Refill()
-        End Sub
-
-        Protected Overrides Sub OnSelectedIndexChanged(ByVal e As EventArgs)
-            If SelectedIndex >= 0 Then mstrWantedText = Nothing
-            MyBase.OnSelectedIndexChanged(e)
         End Sub
 
         Private Sub ValueListChanged(ByVal sender As Object, ByVal e As EventArgs)
@@ -66,21 +49,7 @@ Namespace Infragistics.Win.UltraWinEditors
                 Items.Add(lzItem)
             Next
             EndUpdate()
-            If lzSelected IsNot Nothing Then
-                SelectedItem = lzSelected
-            Else
-                SelectWantedText()
-            End If
-        End Sub
-
-        Private Sub SelectWantedText()
-            If mstrWantedText Is Nothing Then Return
-            For liIndex As Integer = 0 To Items.Count - 1
-                If DirectCast(Items(liIndex), ValueListItem).DisplayText = mstrWantedText Then
-                    SelectedIndex = liIndex
-                    Return
-                End If
-            Next
+            If lzSelected IsNot Nothing Then SelectedItem = lzSelected
         End Sub
 
     End Class
