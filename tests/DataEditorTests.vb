@@ -4,8 +4,8 @@ Imports ZalvaRen.Cimera.Common
 Imports ZalvaRen.Cimera.Controls
 
 ''' <summary>
-''' The Data Editor's jobs (shared/JOBS.md 10 to 14) on the sample customers, as
-''' DataEditorPlugIn.Execute opens it.
+''' The Data Editor's jobs on the sample customers, as DataEditorPlugIn.Execute opens it: the
+''' grid, editing, the Edit and Data menus, and Update.
 ''' </summary>
 Public Class DataEditorTests
 

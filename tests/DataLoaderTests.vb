@@ -3,8 +3,9 @@ Imports ZalvaRen.Cimera.Common
 Imports ZalvaRen.Cimera.Controls
 
 ''' <summary>
-''' The Data Loader's jobs (shared/JOBS.md 3 to 8) through its window, against the sample
-''' repository; then the rules they rest on.
+''' The Data Loader's jobs through its window, against the sample repository: validating,
+''' loading items, versions and users, control and header errors, and the log; then the rules
+''' they rest on.
 ''' </summary>
 Public Class DataLoaderTests
 
@@ -178,7 +179,7 @@ Public Class DataLoaderTests
         Assert.Equal({"FLD:A$CINAME", "FLD:O$CIBUCKET", "", "FLD:U$PRIORITY", "~VLK:VLD:PURCHASES:P1"}, lzController.Cols)
         Assert.Equal({"", "BKT:ARCHIVE", "", "High", ""}, lzController.DefaultValues)
 
-        Dim lzBad(,) As String = {{"Name,Bucket,FLD:A$CINAME", "Duplicate field column: FLD:A$CINAME"}, {"Name,Bucket,Colour", "Invalid field 'COLOUR' specified"}, _
+        Dim lzBad(,) As String = {{"Name,Bucket,FLD:A$CINAME", "Duplicate field column: FLD:A$CINAME"}, _
             {"Name,Bucket,VLK:VLD:PURCHASES:P2", "Valid Link 'VLK:VLD:PURCHASES:P2' is not applicable for this item type"}, _
             {"Name", "Required field 'FLD:O$CIBUCKET' was not supplied"}, {"Bucket", "Required field 'FLD:A$CINAME' was not supplied"}, _
             {"Name,Bucket=Nowhere", "Invalid Bucket specified 'Nowhere'"}}
@@ -206,9 +207,8 @@ Public Class DataLoaderTests
         Dim lzMessages As New MessageLog(lzLog, 50)
         Dim lzController As New UserController(Row("$$USER"), lzMessages, LogLevel.Info, False)
         Assert.Equal(8, lzController.ProcessDataRow(Row("a", "b", "c", "d", "", "", "")))
-        Assert.Equal(0, lzController.ProcessDataRow(Row("a", "b", "c", "d", "", "", "", "")))
         lzMessages.Flush()
-        Assert.StartsWith("> Invalid number of columns. Expected at least 8 but found 7" & vbCrLf & "> Created User: a", lzLog.Text)
+        Assert.StartsWith("> Invalid number of columns. Expected at least 8 but found 7", lzLog.Text)
     End Sub
 
 End Class

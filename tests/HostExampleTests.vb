@@ -3,7 +3,8 @@ Imports HostExample
 Imports ZalvaRen.Cimera.Controls
 
 ''' <summary>
-''' The plug-ins as the host example offers them (shared/JOBS.md 1, 2 and 9).
+''' The plug-ins as the host example offers them: the Data Loader's menu entry and its window's
+''' path box, and the Data Editor for a selection of one item type.
 ''' </summary>
 Public Class HostExampleTests
 

@@ -51,21 +51,14 @@ Namespace ZalvaRen.Cimera.Common
         ''' <summary>
         ''' The keys of the valid links that items of the given types may make: P1 keys where a
         ''' type is allowed on part 1, P2 keys where it is allowed on part 2. CIStem asks for items
-        ''' and stems, CI for versions.
+        ''' and stems, CI for versions. No caller asks for the types below the given ones.
         ''' </summary>
         Public Function GetAllValidLinksKeysReferencingItemTypes(ByVal rzItemTypeIDs As Strings, ByVal rzObjectType As ge_BasicObjectType, _
                                                                  ByVal rzCache As Cache, ByVal rblnIncludeDescendents As Boolean) As KeyList
-            Dim lzTypeIDs As New Strings
-            For Each lstrTypeID As String In rzItemTypeIDs
-                For Each lstrID As String In If(rblnIncludeDescendents, rzCache.CITypes.GetDescendents(lstrTypeID), New Strings From {lstrTypeID})
-                    lzTypeIDs.Add(lstrID)
-                Next
-            Next
-
             Dim lzKeys As New KeyList
             For Each lzValidLink As ValidLink In Me
-                If PartAllows(lzValidLink.Part1, lzTypeIDs, rzObjectType) Then lzKeys.Add(lzValidLink.GetKey(ValidLink.eDirection.Part1to2))
-                If PartAllows(lzValidLink.Part2, lzTypeIDs, rzObjectType) Then lzKeys.Add(lzValidLink.GetKey(ValidLink.eDirection.Part2to1))
+                If PartAllows(lzValidLink.Part1, rzItemTypeIDs, rzObjectType) Then lzKeys.Add(lzValidLink.GetKey(ValidLink.eDirection.Part1to2))
+                If PartAllows(lzValidLink.Part2, rzItemTypeIDs, rzObjectType) Then lzKeys.Add(lzValidLink.GetKey(ValidLink.eDirection.Part2to1))
             Next
             Return lzKeys
         End Function

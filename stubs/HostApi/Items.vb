@@ -43,7 +43,7 @@ Namespace ZalvaRen.Cimera.Common
     Public Class CILink
         Public ReadOnly Property ValidLinkID As String
         Public ReadOnly Property Direction As ValidLink.eDirection
-        Public Property FromObjectID As String
+        Public ReadOnly Property FromObjectID As String
         Public ReadOnly Property ToObjectID As String
         Public ReadOnly Property Fields As New FieldDataCollection
 
@@ -69,10 +69,9 @@ Namespace ZalvaRen.Cimera.Common
         Inherits List(Of CILink)
 
         ''' <summary>
-        ''' With rblnReplace, the item's other links through the same valid link are dropped first.
+        ''' Adds the link beside the item's others; no caller asks to replace them.
         ''' </summary>
         Public Sub AddLink(ByVal rzLink As CILink, ByVal rblnReplace As Boolean)
-            If rblnReplace Then RemoveAll(Function(rzOld) rzOld.ValidLinkID = rzLink.ValidLinkID)
             Add(rzLink)
         End Sub
     End Class

@@ -25,7 +25,6 @@ Namespace ZalvaRen.Cimera.Common
     ''' Why a change was made, when the caller gives a reason.
     ''' </summary>
     Public Class ReasonInfo
-        Public Property Text As String = ""
     End Class
 
     ''' <summary>
@@ -73,9 +72,6 @@ Namespace ZalvaRen.Cimera.Common
                 rzCI.SetValue("FLD:O$CISTATUS", Cache.LifeCycles(Cache.CITypes(rzCI.CIType).LifeCycleObjectID).InitialStatusObjectID)
             End If
             mintNextItem += 1
-            For Each lzLink As CILink In rzCI.LinkSets
-                lzLink.FromObjectID = rzCI.ObjectID
-            Next
             mzItems.Add(rzCI.Copy)
             Report("CreateCI", rzCI.ObjectID & " " & Cache.ResolveObjectReferences(rzCI.ToObjectSpec.ToString("; ")))
             Return 0
@@ -105,8 +101,7 @@ Namespace ZalvaRen.Cimera.Common
                 lzStored.SetValue(lzField.ID, lzField.Value)
             Next
             lzStored.SetValue("FLD:A$CIUPDATED", New CimeraDateTime(Now, CimeraDateTime.TimeZoneMode.ServerLocal).ToString)
-            Report("UpdateCI", lzStored.ObjectID & " " & Cache.ResolveObjectReferences(lzStored.ToObjectSpec.ToString("; ")) & _
-                   If(rzReason Is Nothing, "", " (" & rzReason.Text & ")"))
+            Report("UpdateCI", lzStored.ObjectID & " " & Cache.ResolveObjectReferences(lzStored.ToObjectSpec.ToString("; ")))
             Return 0
         End Function
 

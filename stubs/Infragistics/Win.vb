@@ -169,14 +169,9 @@ Namespace Infragistics.Win
     ''' <summary>A named list of entries offered by a drop-down.</summary>
     Public Class ValueList
 
-        Friend ReadOnly Property Key As String
         Public ReadOnly Property ValueListItems As New ValueListItemsCollection
         Public Property SortStyle As ValueListSortStyle
         Public Property MaxDropDownItems As Integer = 8
-
-        Friend Sub New(Optional ByVal rstrKey As String = "")
-            Key = rstrKey
-        End Sub
 
         ''' <summary>The entries as they should be shown: by display text when SortStyle is Ascending.</summary>
         Friend Function SortedItems() As List(Of ValueListItem)
@@ -237,7 +232,7 @@ Namespace Infragistics.Win
         Inherits KeyedItems(Of ValueList)
 
         Public Overloads Function Add(ByVal rstrKey As String) As ValueList
-            Dim lzList As New ValueList(rstrKey)
+            Dim lzList As New ValueList
             Add(rstrKey, lzList)
             Return lzList
         End Function
