@@ -61,7 +61,7 @@ Public Class Form_Host
     End Function
 
     ''' <summary>
-    ''' Lists every stored item, through a query on all item types.
+    ''' Lists every stored item, through a query on all item types. A version may have no name.
     ''' </summary>
     Public Sub RefreshItems()
         Dim lzTypes As New Strings
@@ -78,7 +78,7 @@ Public Class Form_Host
         For liIndex As Integer = 1 To lzFound.Count
             Dim lzCI As CIObject = lzFound.GetLiveObject(liIndex)
             mzItems.Add(lzCI)
-            lvwItems.Items.Add(New ListViewItem({lzCI.Fields("FLD:A$CINAME").Value, gzSession.Cache.CITypes(lzCI.CIType).Name, lzCI.ObjectID}))
+            lvwItems.Items.Add(New ListViewItem({If(lzCI.Fields.Exists("FLD:A$CINAME"), lzCI.Fields("FLD:A$CINAME").Value, ""), gzSession.Cache.CITypes(lzCI.CIType).Name, lzCI.ObjectID}))
         Next
     End Sub
 

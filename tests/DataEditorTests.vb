@@ -57,6 +57,21 @@ Public Class DataEditorTests
         mzGrid.PerformAction(UltraGridAction.ExitEditMode)
     End Sub
 
+    ''' <summary>
+    ''' Types the text into the selected cell by keyboard, then Enter, as the message loop hands
+    ''' the keys to the grid and to the overlay editor, whose list the user may have opened.
+    ''' </summary>
+    Private Sub KeyIn(ByVal rzCell As UltraGridCell, ByVal rstrText As String, Optional ByVal rblnOpenList As Boolean = False)
+        rzCell.Activate()
+        mzGrid.Selected.Cells.Clear()
+        mzGrid.Selected.Cells.Add(rzCell)
+        GetType(Control).GetMethod("OnKeyPress", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(mzGrid, {New KeyPressEventArgs(rstrText(0))})
+        rzCell.EditorResolved.SelectedText = rstrText.Substring(1)
+        Dim lzEditor As ComboBox = CType(mzGrid, DataGridView).Controls.OfType(Of ComboBox).Single
+        lzEditor.DroppedDown = rblnOpenList
+        lzEditor.PreProcessMessage(Message.Create(lzEditor.Handle, &H100, New IntPtr(Keys.Enter), IntPtr.Zero))
+    End Sub
+
     Private Function ClickMenu(ByVal rstrMenu As String, ByVal rstrItem As String) As Boolean
         Dim lzMenu As ToolStripMenuItem = CType(mzForm.MainMenuStrip.Items.Find(rstrMenu, False)(0), ToolStripMenuItem)
         lzMenu.ShowDropDown()
@@ -109,6 +124,37 @@ Public Class DataEditorTests
         TypeInto(lzCell, "Main")
         Assert.Null(lzCell.Tag)
         Assert.True(lzCell.Appearance.BackColor.IsEmpty)
+    End Sub
+
+    <Fact>
+    Public Sub Job11_TypingIntoADropDownCellAndEnterCommitsOrRefuses()
+        KeyIn(Row(0).Cells("FLD:U$PRIORITY"), "Low")
+        Assert.Equal("Low", Row(0).Cells("FLD:U$PRIORITY").Text)
+        Assert.Equal(Color.LightSalmon, Row(0).Cells("FLD:U$PRIORITY").Appearance.BackColor)
+        Assert.Same(Row(1).Cells("FLD:U$PRIORITY"), mzGrid.ActiveCell)
+
+        Dim lzMessage As List(Of String) = DismissNextDialog()
+        KeyIn(Row(1).Cells("FLD:U$PRIORITY"), "Urgent", True)
+        Assert.Equal("Data Editor", lzMessage(0))
+        Assert.Equal("Low", Row(1).Cells("FLD:U$PRIORITY").Text)
+        Assert.Null(Row(1).Cells("FLD:U$PRIORITY").Tag)
+    End Sub
+
+    <Fact>
+    Public Sub Job11_GroupOnlyValueShowsAsItsGroupAndCanBeChangedAndSaved()
+        Dim lzCell As UltraGridCell = Row(1).Cells("FLD:U$ESCALATION")
+        Assert.Equal("Sales", lzCell.Text)
+        TypeInto(lzCell, "Support")
+        Assert.Equal("GRP:SALES/", lzCell.Tag)
+        Assert.Equal(Color.LightSalmon, lzCell.Appearance.BackColor)
+        TypeInto(lzCell, "Support/Liam Loader")
+        TypeInto(lzCell, "Sales")
+        Assert.Null(lzCell.Tag)
+        Assert.True(lzCell.Appearance.BackColor.IsEmpty)
+
+        TypeInto(lzCell, "Support/Liam Loader")
+        FindControl(Of Button)(mzForm, "cmdUpdate").PerformClick()
+        Assert.Equal("GRP:SUPPORT/USR:LOADER", GetItem("CI:000002").Fields("FLD:U$ESCALATION").Value)
     End Sub
 
     <Fact>
@@ -183,6 +229,24 @@ Public Class DataEditorTests
         Assert.Equal(Color.LightGray, lzAcme.CellAppearance.BackColor)
         Assert.Equal(Color.LightGreen, lzGlobex.CellAppearance.BackColor)
         Assert.Equal(Activation.Disabled, lzGlobex.Activation)
+        Assert.True(mzForm.IsDisposed OrElse Not mzForm.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub Job14_UpdateSavesAnItemVersion()
+        Dim lzSelection As New CimeraObjects
+        lzSelection.Add(GetItem("CI:000006"))
+        lzSelection.Add(GetItem("CI:000007"))
+        Assert.Equal(0, New DataEditorPlugIn().Execute(lzSelection))
+        mzForm = OpenForm(Of Form_DataEditor)()
+        mzGrid = FindControl(Of UltraGrid)(mzForm, "UltraGrid1")
+        Assert.Equal("Version name", Column("FLD:A$CIVERSIONNAME").Header.Caption)
+
+        Dim lzRow As UltraGridRow = Row(1)
+        TypeInto(lzRow.Cells("FLD:A$CIVERSIONNAME"), "2.1")
+        FindControl(Of Button)(mzForm, "cmdUpdate").PerformClick()
+        Assert.Equal("2.1", GetItem("CI:000007").Fields("FLD:A$CIVERSIONNAME").Value)
+        Assert.Equal(Color.LightGreen, lzRow.CellAppearance.BackColor)
         Assert.True(mzForm.IsDisposed OrElse Not mzForm.Visible)
     End Sub
 

@@ -21,13 +21,13 @@ Public Class DataLoaderTests
         Dim lstrLog As String = RunDataLoader(mstrCustomers & "Initech,,Active,Sales,Eve Editor,Sales/Ada Admin,Support,2026-05-01,14:00,2026-05-02 09:30,medium,north,yes,Widget,", True)
         Assert.EndsWith("> VALIDATION SUCCEEDED" & vbCrLf, lstrLog)
         Assert.Contains("000003 Initech,", lstrLog)
-        Assert.Null(GetItem("CI:000006"))
+        Assert.Null(GetItem("CI:000008"))
 
         lstrLog = RunDataLoader(mstrCustomers & "Initech,Nowhere" & vbCrLf & "Hooli,,,,,,,,,,Urgent", True)
         Assert.Contains("> Invalid data: Invalid Bucket specified 'Nowhere'", lstrLog)
         Assert.Contains("> Invalid data: Value not in list: Low,Medium,High", lstrLog)
         Assert.EndsWith("> VALIDATION FAILED" & vbCrLf, lstrLog)
-        Assert.Null(GetItem("CI:000006"))
+        Assert.Null(GetItem("CI:000008"))
     End Sub
 
     <Fact>
@@ -36,28 +36,28 @@ Public Class DataLoaderTests
             "Initech,,Active,Sales,Eve Editor,Sales/Ada Admin,Support,2026-05-01,14:00,2026-05-02 09:30,medium,north,yes,Widget|Quantity=3||Product\Gadget,Nothing here" & vbCrLf & _
             "Umbrella,Archive,,,,,,,,,,,no,Installation,", False)
         Assert.Contains("> Unable to create link to 'Nothing here' - not found", lstrLog)
-        Assert.Contains("> Created CI: CI:000007 ", lstrLog)
+        Assert.Contains("> Created CI: CI:000009 ", lstrLog)
         Assert.EndsWith("> LOAD SUCCEEDED" & vbCrLf, lstrLog)
 
-        Dim lzCI As CIObject = GetItem("CI:000006")
+        Dim lzCI As CIObject = GetItem("CI:000008")
         Assert.Equal({"Initech", "BKT:MAIN", "STA:ACTIVE", "GRP:SALES", "USR:EDITOR", "GRP:SALES/USR:ADMIN", "GRP:SUPPORT/", "2026-05-01", "14:00:00", "2026-05-02 09:30:00", "Medium", "North", "True"}, _
             {"FLD:A$CINAME", "FLD:O$CIBUCKET", "FLD:O$CISTATUS", "FLD:U$OWNER", "FLD:U$MANAGER", "FLD:U$ASSIGNED", "FLD:U$ESCALATION", "FLD:U$DUE", "FLD:U$CALLTIME", "FLD:U$REVIEW", "FLD:U$PRIORITY", "FLD:U$REGIONS", "FLD:U$ACTIVE"}.Select(Function(rstrID) lzCI.Fields(rstrID).Value))
         Assert.Equal({"CI:000003", "CI:000004"}, lzCI.LinkSets.Select(Function(rzLink) rzLink.ToObjectID))
         Assert.Equal("3", lzCI.LinkSets(0).Fields("FLD:L$QUANTITY").Value)
-        Assert.Equal("STA:DRAFT", GetItem("CI:000007").Fields("FLD:O$CISTATUS").Value)
+        Assert.Equal("STA:DRAFT", GetItem("CI:000009").Fields("FLD:O$CISTATUS").Value)
 
         ' The first failed row stops the run, unless the box is ticked.
         Dim lstrRows As String = mstrCustomers & "Bad,,,,,,,,,,,,,Widget|Colour=Red" & vbCrLf & "Hooli" & vbCrLf
         lstrLog = RunDataLoader(lstrRows, False)
         Assert.Contains("> Unable to create link to 'Widget|Colour=Red' - Invalid field 'Colour' specified", lstrLog)
         Assert.EndsWith("> LOAD FAILED" & vbCrLf, lstrLog)
-        Assert.Null(GetItem("CI:000008"))
+        Assert.Null(GetItem("CI:000010"))
         Assert.EndsWith("> LOAD FAILED" & vbCrLf, RunDataLoader(lstrRows, False, rblnContinue:=True))
-        Assert.Equal("Hooli", GetItem("CI:000008").Fields("FLD:A$CINAME").Value)
+        Assert.Equal("Hooli", GetItem("CI:000010").Fields("FLD:A$CINAME").Value)
 
         ' A versionable type's items are loaded as stems.
         RunDataLoader("$$ITEM,TYP:PRODUCT" & vbCrLf & "Name,Bucket" & vbCrLf & "Doohickey,Main", False)
-        Assert.Equal(CIObject.CIObjectType.CIStem, GetItem("CI:000009").ObjType)
+        Assert.Equal(CIObject.CIObjectType.CIStem, GetItem("CI:000011").ObjType)
     End Sub
 
     <Fact>

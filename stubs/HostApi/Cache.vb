@@ -112,13 +112,14 @@ Namespace ZalvaRen.Cimera.Common
 
         ''' <summary>
         ''' A stored value as a user reads it: a bucket, status or group id becomes its name, a user
-        ''' id the user's full name, and "GRP:.../USR:..." the group's name and the user's full name
-        ''' joined by "/". Anything else stays.
+        ''' id the user's full name, "GRP:.../USR:..." the group's name and the user's full name
+        ''' joined by "/", and a group without a user ("GRP:.../") the group's name alone. Anything
+        ''' else stays.
         ''' </summary>
         Public Overloads Function ToString(ByVal rstrValue As String) As String
             Dim lzParts() As String = rstrValue.Split("/"c)
             If lzParts.Length = 2 AndAlso Groups.Exists(lzParts(0)) AndAlso (lzParts(1) = "" OrElse Users.Exists(lzParts(1))) Then
-                Return Groups(lzParts(0)).Name & "/" & If(lzParts(1) = "", "", Users(lzParts(1)).FullName)
+                Return Groups(lzParts(0)).Name & If(lzParts(1) = "", "", "/" & Users(lzParts(1)).FullName)
             End If
             If Buckets.Exists(rstrValue) Then Return Buckets(rstrValue).Name
             If Statuses.Exists(rstrValue) Then Return Statuses(rstrValue).Name

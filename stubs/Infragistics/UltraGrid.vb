@@ -304,7 +304,6 @@ Namespace Infragistics.Win.UltraWinGrid
             AddHandler mzEditor.KeyDown, AddressOf EditorKeyDown
             mzEditor.Focus()
             CObj(mzEditor).SelectAll()
-            If TypeOf mzEditor Is ComboBox Then DirectCast(mzEditor, ComboBox).DroppedDown = True
         End Sub
 
         ''' <summary>
@@ -334,7 +333,7 @@ Namespace Infragistics.Win.UltraWinGrid
             End If
         End Sub
 
-        ''' <summary>While the editor's list is open, Enter and Escape belong to the list.</summary>
+        ''' <summary>While the editor's list is open, keys other than Enter belong to the list.</summary>
         Private ReadOnly Property ListOpen As Boolean
             Get
                 Return TypeOf mzEditor Is ComboBox AndAlso DirectCast(mzEditor, ComboBox).DroppedDown
@@ -497,8 +496,12 @@ Namespace Infragistics.Win.UltraWinGrid
 
 #Region " Keyboard and mouse "
 
-        ''' <summary>Enter goes to KeyDown, also from the editor; Escape cancels an edit.</summary>
+        ''' <summary>
+        ''' Enter goes to KeyDown, also from the editor, and first closes the editor's list, which
+        ''' under Mono does nothing on Enter; Escape cancels an edit.
+        ''' </summary>
         Protected Overrides Function ProcessCmdKey(ByRef rzMsg As Message, ByVal rzKeyData As Keys) As Boolean
+            If rzKeyData = Keys.Enter AndAlso ListOpen Then DirectCast(mzEditor, ComboBox).DroppedDown = False
             If ListOpen Then
                 Return MyBase.ProcessCmdKey(rzMsg, rzKeyData)
             ElseIf rzKeyData = Keys.Enter Then
