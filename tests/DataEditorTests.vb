@@ -14,9 +14,17 @@ Public Class DataEditorTests
 
     Public Sub New()
         OpenSampleSession()
+        OpenEditor("CI:000001", "CI:000002")
+    End Sub
+
+    ''' <summary>
+    ''' Opens the editor on the items through DataEditorPlugIn.Execute.
+    ''' </summary>
+    Private Sub OpenEditor(ByVal ParamArray rstrObjectIDs() As String)
         Dim lzSelection As New CimeraObjects
-        lzSelection.Add(GetItem("CI:000001"))
-        lzSelection.Add(GetItem("CI:000002"))
+        For Each lstrObjectID As String In rstrObjectIDs
+            lzSelection.Add(GetItem(lstrObjectID))
+        Next
         Assert.Equal(0, New DataEditorPlugIn().Execute(lzSelection))
         mzForm = OpenForm(Of Form_DataEditor)()
         mzGrid = FindControl(Of UltraGrid)(mzForm, "UltraGrid1")
@@ -234,12 +242,7 @@ Public Class DataEditorTests
 
     <Fact>
     Public Sub Job14_UpdateSavesAnItemVersion()
-        Dim lzSelection As New CimeraObjects
-        lzSelection.Add(GetItem("CI:000006"))
-        lzSelection.Add(GetItem("CI:000007"))
-        Assert.Equal(0, New DataEditorPlugIn().Execute(lzSelection))
-        mzForm = OpenForm(Of Form_DataEditor)()
-        mzGrid = FindControl(Of UltraGrid)(mzForm, "UltraGrid1")
+        OpenEditor("CI:000006", "CI:000007")
         Assert.Equal("Version name", Column("FLD:A$CIVERSIONNAME").Header.Caption)
 
         Dim lzRow As UltraGridRow = Row(1)
