@@ -69,7 +69,7 @@ Public Class Form_Host
             lzTypes.Add(gzSession.Cache.CITypes(liIndex).ObjectID)
         Next
         Dim lzWhere As New QueryOR
-        lzWhere.QueryBlocks.Add(New QueryAND(New QueryCondition("O$CITYPE", QueryCondition.QueryOperator.Includes, lzTypes)))
+        lzWhere.QueryBlocks.Add(New QueryAND(New QueryCondition("FLD:O$CITYPE", QueryCondition.QueryOperator.Includes, lzTypes)))
         Dim lzFound As New LiveObjects
         gzSession.Query(New CIQuery(CIObject.CIObjectType.MultiType, ge_CIDetail.Standard, ge_CIDetail.Standard, ge_CIDetail.Standard, lzWhere), lzFound, New ErrorInfo)
 

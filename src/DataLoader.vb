@@ -31,8 +31,8 @@ Public Class DataLoader
             rzMessageLog.WriteLine("> VALIDATION FAILED")
         Else
             rzMessageLog.WriteLine("> VALIDATION SUCCEEDED")
-            rzMessageLog.Flush()
         End If
+        rzMessageLog.Flush()
     End Sub
 
     Private Function LoadData(ByVal rzMessageLog As MessageLog, _

@@ -89,7 +89,8 @@ Public Class Form_DataEditor
 
             ' create columns
             If lzFieldDef.Format <> FieldFormat.RECORDID Then
-                lzType = Nothing
+                ' Formats not listed below, such as plain text and memo, are held as strings.
+                lzType = GetType(System.String)
 
                 Select Case lzFieldDef.Format
 

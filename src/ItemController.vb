@@ -679,7 +679,7 @@ Public Class ItemController : Inherits Controller
                 If rzValidType.CIObjType <> CIObject.CIObjectType.CIVersion Then
                     ' Descendant types are included so that subtypes of an allowed type match.
                     ' Version targets are left out.
-                    rzAND.QueryBlocks.Add(New QueryAND(rzCond, New QueryCondition("O$CITYPE", QueryCondition.QueryOperator.Includes, CimeraGlobal.gzSession.Cache.CITypes.GetDescendents(rzValidType.CITypeID))))
+                    rzAND.QueryBlocks.Add(New QueryAND(rzCond, New QueryCondition("FLD:O$CITYPE", QueryCondition.QueryOperator.Includes, CimeraGlobal.gzSession.Cache.CITypes.GetDescendents(rzValidType.CITypeID))))
                 End If
             End If
         Next
@@ -697,6 +697,8 @@ Public Class ItemController : Inherits Controller
         Dim rzErrInfo As New ErrorInfo
         Dim rzLiveObjects As New LiveObjects
         Dim rintRet As Integer = CimeraGlobal.gzSession.Query(rzQuery, rzLiveObjects, rzErrInfo)
+        ' A failed query is an error, not "not found", so an optional link cannot skip it.
+        If rintRet > Action.Err Then Throw New LinkedItemException(rzErrInfo.ToString)
         ' Exactly one match is required, so a name shared by several items cannot be linked.
         Select Case rzLiveObjects.Count
             Case 0

@@ -110,6 +110,7 @@ Public Class DataEditorTests
         Assert.Equal(New Date(2026, 1, 5, 9, 0, 0), lzRow.Cells("FLD:A$CICREATED").Value)
         Assert.Equal(250L, lzRow.Cells("FLD:U$EMPLOYEES").Value)
         Assert.Equal("Archive", Row(1).Cells("FLD:O$CIBUCKET").Text)
+        Assert.Equal("Asked for a quote", Row(1).Cells("FLD:U$NOTES").Text)
 
         Assert.Equal({"Main|Archive", "Active|Draft|Retired", "Sales|Support", "|Low|Medium|High", "|True|False", Nothing}, _
             {"FLD:O$CIBUCKET", "FLD:O$CISTATUS", "FLD:U$OWNER", "FLD:U$PRIORITY", "FLD:U$ACTIVE", "FLD:A$CINAME"}.Select(Function(rstrID) DropDown(lzRow.Cells(rstrID))))

@@ -28,6 +28,14 @@ Public Class DataLoaderTests
         Assert.Contains("> Invalid data: Value not in list: Low,Medium,High", lstrLog)
         Assert.EndsWith("> VALIDATION FAILED" & vbCrLf, lstrLog)
         Assert.Null(GetItem("CI:000008"))
+
+        ' A failed validation shows its report without the window's own flush.
+        Dim lzBox As New TextBox
+        Dim lstrPath As String = IO.Path.GetTempFileName
+        IO.File.WriteAllText(lstrPath, mstrCustomers & "Initech,Nowhere")
+        Dim lzLoader As New DataLoader(New Csv(lstrPath))
+        lzLoader.ValidateData(New MessageLog(lzBox, 50), LogLevel.Info)
+        Assert.EndsWith("> VALIDATION FAILED" & vbCrLf, lzBox.Text)
     End Sub
 
     <Fact>

@@ -38,6 +38,8 @@ Namespace ZalvaRen.Cimera.Common
         REAL_NUMBER
         YES_NO
         DATE_TIME
+        ' Plain text and memo fields.
+        TEXT
     End Enum
 
     Public Class FieldDef

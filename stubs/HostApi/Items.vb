@@ -136,10 +136,9 @@ Namespace ZalvaRen.Cimera.Common
         End Function
 
         ''' <summary>
-        ''' A field's value, "" when the item lacks it. An id without its FLD: prefix is found too.
+        ''' A field's value, "" when the item lacks it.
         ''' </summary>
         Friend Function GetValue(ByVal rstrFieldID As String) As String
-            If Not Fields.Exists(rstrFieldID) Then rstrFieldID = "FLD:" & rstrFieldID
             If Fields.Exists(rstrFieldID) Then Return Fields(rstrFieldID).Value
             Return ""
         End Function
