@@ -51,12 +51,12 @@ Public Class ItemController : Inherits Controller
         If Me.ItemType Is Nothing Then Throw New ControlDataException("Invalid Item Type specified: " & rzControlData(1))
 
         Dim errInfo As New ErrorInfo
-        ' A nonzero result is shown to the user, but only codes above 4 stop construction.
+        ' A nonzero result is shown to the user, but only codes above Action.Err stop construction.
         ' Otherwise loading goes on with whatever pairs were gathered.
-        Dim iRet As Integer = Me.GetGroupsAndUsersList(Me.mzGroupsAndUsersList, errInfo)
+        Dim iRet As Integer = GetGroupsAndUsersList(Me.mzGroupsAndUsersList, errInfo)
         If iRet > 0 Then
             Form_ErrorDisplay.Display(errInfo)
-            If iRet > 4 Then
+            If iRet > Action.Err Then
                 Throw New ControlDataException("Unable to load group / user list from server")
             End If
         End If
@@ -134,8 +134,8 @@ Public Class ItemController : Inherits Controller
                         ' BuildNewLink splits on single "|" to get the item and then its link
                         ' field values. For example, "A|Role=Lead||B" gives two links, and only
                         ' the first has Role set.
-                        Dim rlngLinkedItems() As String = Split(rzColValues.Item(FldID), "||")
-                        For Each zLinkedItem As String In rlngLinkedItems
+                        Dim rstrLinkedItems() As String = Split(rzColValues.Item(FldID), "||")
+                        For Each zLinkedItem As String In rstrLinkedItems
                             If zLinkedItem.Trim <> "" Then
                                 'NOTE: currently only works for CIs - any versions will be ignored!!!
                                 Dim rzLink As CILink = Me.BuildNewLink(FldID, zLinkedItem)
@@ -319,7 +319,7 @@ Public Class ItemController : Inherits Controller
         'e.g. if the VLK was "Projects to Customers",
         'then rstrItemSpecs could be Customer Name\User Name\Group Name\CML to Commodity
         'Each element is a list of fields
-        Dim rlngSubPaths() As String = rstrLinkData.Split(New Char() {"|"c})
+        Dim rstrSubPaths() As String = rstrLinkData.Split(New Char() {"|"c})
 
         'Get the linked item
         Dim rstrVTO As String = ""
@@ -327,7 +327,7 @@ Public Class ItemController : Inherits Controller
         Dim rzLink As CILink
 
         Try
-            rstrVTO = Me.FindLinkedItem(strLink, rlngSubPaths(0).Trim)
+            rstrVTO = Me.FindLinkedItem(strLink, rstrSubPaths(0).Trim)
         Catch ex As LinkedItemNotFoundException
             ' Only a zero-match result is skipped. Several matches or an invalid item type still
             ' throw, even for optional links.
@@ -339,24 +339,24 @@ Public Class ItemController : Inherits Controller
         End Try
         rzLink = New CILink("", ge_CILinkDetail.Standard, strValidLinkID, rzDirection, "", rstrVTO, "", "")
 
-        If rlngSubPaths.Count = 1 Then
+        If rstrSubPaths.Count = 1 Then
             Return rzLink
         End If
 
         Dim rzValidLink As ValidLink = CimeraGlobal.gzSession.Cache.ValidLinks.Item(strValidLinkID)
         Dim rzLinkItem As Link = CimeraGlobal.gzSession.Cache.Links.Item(rzValidLink.LinkObjectID)
-        For r As Integer = 1 To rlngSubPaths.Count - 1
+        For r As Integer = 1 To rstrSubPaths.Count - 1
             ' The split is at the first "=", so a link field value may contain "=".
-            Dim rlngLinkKeyValue() As String = Split(rlngSubPaths(r), "=", 2)
+            Dim rstrLinkKeyValue() As String = Split(rstrSubPaths(r), "=", 2)
             'key=value should be minimum
-            If rlngLinkKeyValue.Count <> 2 Then
-                Throw New LinkedItemException("Invalid field data format '" & rlngSubPaths(r) & "'. Expected format: field=data")
+            If rstrLinkKeyValue.Count <> 2 Then
+                Throw New LinkedItemException("Invalid field data format '" & rstrSubPaths(r) & "'. Expected format: field=data")
             End If
 
-            Dim rstrFldID As String = Me.GetFieldID(rzLinkItem.Fields, rlngLinkKeyValue(0).Trim)
+            Dim rstrFldID As String = Me.GetFieldID(rzLinkItem.Fields, rstrLinkKeyValue(0).Trim)
             ' Bucket and status names on the link are resolved against the type of the item being
             ' loaded, not the linked item.
-            Dim rstrValue As String = Me.GetFieldValue(Me.ItemType, rzLinkItem.Fields.Item(rstrFldID), rlngLinkKeyValue(1), Me.mzGroupsAndUsersList)
+            Dim rstrValue As String = ItemController.GetFieldValue(Me.ItemType, rzLinkItem.Fields.Item(rstrFldID), rstrLinkKeyValue(1), Me.mzGroupsAndUsersList)
 
             rzLink.Fields.Add(New FieldData(rstrFldID, "", ge_AccessLevel.Maintain, rstrValue))
         Next
@@ -550,23 +550,23 @@ Public Class ItemController : Inherits Controller
     End Function
 
     Private Shared Function GetGroupUserObjID(rstrGroupOptUser As String, rzGroupsAndUsersList As Strings, rblnUserOptional As Boolean) As String
-        Dim rlngSplit() As String = rstrGroupOptUser.Split("/"c)
+        Dim rstrSplit() As String = rstrGroupOptUser.Split("/"c)
 
-        Dim strGroupID As String = GetGroupObjID(rlngSplit(0))
+        Dim strGroupID As String = GetGroupObjID(rstrSplit(0))
 
-        If rlngSplit.Length = 1 Then
+        If rstrSplit.Length = 1 Then
             If rblnUserOptional = False Then
-                Throw New InvalidDataException("User must be specified within group '" & rlngSplit(0).Trim & "'")
+                Throw New InvalidDataException("User must be specified within group '" & rstrSplit(0).Trim & "'")
             End If
             ' With no user the value still ends in "/", e.g. "GRP:x/".
             Return strGroupID & "/"
         End If
 
-        Dim strUserID As String = GetUserObjID(rlngSplit(1))
+        Dim strUserID As String = GetUserObjID(rstrSplit(1))
 
         'Need to check that the user can be on that group
         If rzGroupsAndUsersList.Contains(strGroupID.ToUpper & "/" & strUserID.ToUpper) = False Then
-            Throw New InvalidDataException("User '" & rlngSplit(1).Trim & " is not a member of group '" & rlngSplit(0).Trim & "'")
+            Throw New InvalidDataException("User '" & rstrSplit(1).Trim & " is not a member of group '" & rstrSplit(0).Trim & "'")
         End If
 
         Return strGroupID & "/" & strUserID
@@ -637,11 +637,11 @@ Public Class ItemController : Inherits Controller
 
         If rstrName.Contains("\") Then
             'e.g. Bucket\Name
-            Dim rlngSplits() As String = rstrName.Split(New String() {"\"}, 2, StringSplitOptions.None)
+            Dim rstrSplits() As String = rstrName.Split(New String() {"\"}, 2, StringSplitOptions.None)
 
             'Find the item type
-            rstrItemTypeID = rlngSplits(0).Trim
-            rstrItemName = rlngSplits(1).Trim
+            rstrItemTypeID = rstrSplits(0).Trim
+            rstrItemName = rstrSplits(1).Trim
         Else
             rstrItemName = rstrName.Trim
         End If
@@ -672,19 +672,19 @@ Public Class ItemController : Inherits Controller
             rzCond = New QueryCondition("FLD:A$CINAME", QueryCondition.QueryOperator.Equals, rstrItemName)
         End If
 
-        Dim rzAND As New QueryOR
+        Dim rzOR As New QueryOR
 
         For Each rzValidType As ValidTypeCriteria In rzValidTypes
             If rstrItemTypeID = "" OrElse rzValidType.CITypeID = rstrItemTypeID Then
                 If rzValidType.CIObjType <> CIObject.CIObjectType.CIVersion Then
                     ' Descendant types are included so that subtypes of an allowed type match.
                     ' Version targets are left out.
-                    rzAND.QueryBlocks.Add(New QueryAND(rzCond, New QueryCondition("FLD:O$CITYPE", QueryCondition.QueryOperator.Includes, CimeraGlobal.gzSession.Cache.CITypes.GetDescendents(rzValidType.CITypeID))))
+                    rzOR.QueryBlocks.Add(New QueryAND(rzCond, New QueryCondition("FLD:O$CITYPE", QueryCondition.QueryOperator.Includes, CimeraGlobal.gzSession.Cache.CITypes.GetDescendents(rzValidType.CITypeID))))
                 End If
             End If
         Next
 
-        If rzAND.QueryBlocks.Count = 0 Then
+        If rzOR.QueryBlocks.Count = 0 Then
             If rstrItemTypeID = "" Then
                 Throw New LinkedItemException("No valid Item Types to be linked to - versions currently not supported")
             Else
@@ -692,7 +692,7 @@ Public Class ItemController : Inherits Controller
             End If
         End If
 
-        Dim rzQuery As New CIQuery(CIObject.CIObjectType.MultiType, ge_CIDetail.StemAndCurrentVersion, ge_CIDetail.Standard, ge_CIDetail.Standard, rzAND)
+        Dim rzQuery As New CIQuery(CIObject.CIObjectType.MultiType, ge_CIDetail.StemAndCurrentVersion, ge_CIDetail.Standard, ge_CIDetail.Standard, rzOR)
 
         Dim rzErrInfo As New ErrorInfo
         Dim rzLiveObjects As New LiveObjects
