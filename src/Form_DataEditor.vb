@@ -786,7 +786,7 @@ Public Class Form_DataEditor
 
                 ' Cell text is converted back to the stored form. Only cells marked as changed are
                 ' written.
-                lzCI.Fields(lzFieldDef.ID).Value = ItemController.GetFieldValue(mzItemType, lzFieldDef, CStr(lzCell.Text), mzGroupsAndUsersList)
+                lzCI.Fields(lzFieldDef.ID).Value = ItemController.GetFieldValue(mzItemType, lzFieldDef, lzCell.Text, mzGroupsAndUsersList)
 
             End If
 
@@ -809,10 +809,9 @@ Public Class Form_DataEditor
     End Function
 
     ''' <summary>
-    ''' Despite the name, this handles the grid's MouseMove. It attaches the context menu only while
-    ''' the pointer is over a cell.
+    ''' Attaches the context menu only while the pointer is over a cell.
     ''' </summary>
-    Private Sub ContextMenuStrip1_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles UltraGrid1.MouseMove
+    Private Sub UltraGrid1_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles UltraGrid1.MouseMove
 
         Dim lzElement As Infragistics.Win.UIElement
         Dim lzCell As Infragistics.Win.UltraWinGrid.UltraGridCell
