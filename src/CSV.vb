@@ -21,15 +21,8 @@ Public Class Csv
             ' trailing newline.
             Parse(sr.ReadToEnd & vbCrLf)
         Finally
-            Try
-                If sr Is Nothing = False Then sr.Close()
-            Finally
-            End Try
-
-            Try
-                If files Is Nothing = False Then files.Close()
-            Finally
-            End Try
+            If sr Is Nothing = False Then sr.Close()
+            If files Is Nothing = False Then files.Close()
         End Try
 
     End Sub
@@ -147,7 +140,7 @@ Public Class Csv
                 Case ParseStatus.AfterQuotedValue
                     Select Case zChar
                         Case " "c
-                        Case ","
+                        Case ","c
                             ' Just wait for either the row to end, or the start of another value
                             zStatus = ParseStatus.NotInValue
                         Case vbCr, vbLf
