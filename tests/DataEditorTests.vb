@@ -91,7 +91,7 @@ Public Class DataEditorTests
     End Function
 
     <Fact>
-    Public Sub Job10_GridShowsEachFieldAsAUserReadsIt()
+    Public Sub GridShowsEachFieldAsAUserReadsIt()
         Assert.Equal(21, mzGrid.DisplayLayout.Bands(0).Columns.Count)
         Assert.Equal("Item name", Column("FLD:A$CINAME").Header.Caption)
         Assert.Equal("Number of employees", Column("FLD:U$EMPLOYEES").Header.Caption)
@@ -118,7 +118,7 @@ Public Class DataEditorTests
     End Sub
 
     <Fact>
-    Public Sub Job11_EditsAreConvertedMarkedAndRefused()
+    Public Sub EditsAreConvertedMarkedAndRefused()
         Dim lzCell As UltraGridCell = Row(0).Cells("FLD:O$CIBUCKET")
         TypeInto(lzCell, "archive")
         Assert.Equal("archive", lzCell.Text)
@@ -136,7 +136,7 @@ Public Class DataEditorTests
     End Sub
 
     <Fact>
-    Public Sub Job11_TypingIntoADropDownCellAndEnterCommitsOrRefuses()
+    Public Sub TypingIntoADropDownCellAndEnterCommitsOrRefuses()
         KeyIn(Row(0).Cells("FLD:U$PRIORITY"), "Low")
         Assert.Equal("Low", Row(0).Cells("FLD:U$PRIORITY").Text)
         Assert.Equal(Color.LightSalmon, Row(0).Cells("FLD:U$PRIORITY").Appearance.BackColor)
@@ -150,7 +150,7 @@ Public Class DataEditorTests
     End Sub
 
     <Fact>
-    Public Sub Job11_GroupOnlyValueShowsAsItsGroupAndCanBeChangedAndSaved()
+    Public Sub GroupOnlyValueShowsAsItsGroupAndCanBeChangedAndSaved()
         Dim lzCell As UltraGridCell = Row(1).Cells("FLD:U$ESCALATION")
         Assert.Equal("Sales", lzCell.Text)
         TypeInto(lzCell, "Support")
@@ -167,7 +167,7 @@ Public Class DataEditorTests
     End Sub
 
     <Fact>
-    Public Sub Job12_ResetChangePutsTheOriginalBack()
+    Public Sub ResetChangePutsTheOriginalBack()
         Dim lzCell As UltraGridCell = Row(1).Cells("FLD:U$PRIORITY")
         Assert.False(ClickMenu("EditToolStripMenuItem", "ResetToolStripMenuItem"))
         TypeInto(lzCell, "High")
@@ -209,7 +209,7 @@ Public Class DataEditorTests
     End Sub
 
     <Fact>
-    Public Sub Job13_FilteredHeaderTurnsGreenUntilFiltersAreRemoved()
+    Public Sub FilteredHeaderTurnsGreenUntilFiltersAreRemoved()
         Dim lzColumn As UltraGridColumn = Column("FLD:U$PRIORITY")
         mzGrid.ShowFilterDropDown(lzColumn).Items.Cast(Of ToolStripItem).Single(Function(rzItem) rzItem.Text = "High").PerformClick()
         Assert.Equal(Color.DarkGreen, lzColumn.Header.Appearance.BackColor)
@@ -224,7 +224,7 @@ Public Class DataEditorTests
     End Sub
 
     <Fact>
-    Public Sub Job14_UpdateSavesChangedRowsAndColoursThem()
+    Public Sub UpdateSavesChangedRowsAndColoursThem()
         Dim lzAcme As UltraGridRow = Row(0)
         Dim lzGlobex As UltraGridRow = Row(1)
         TypeInto(lzGlobex.Cells("FLD:U$RATING"), "3.25")
@@ -242,7 +242,7 @@ Public Class DataEditorTests
     End Sub
 
     <Fact>
-    Public Sub Job14_UpdateSavesAnItemVersion()
+    Public Sub UpdateSavesAnItemVersion()
         OpenEditor("CI:000006", "CI:000007")
         Assert.Equal("Version name", Column("FLD:A$CIVERSIONNAME").Header.Caption)
 

@@ -17,7 +17,7 @@ Public Class DataLoaderTests
     End Sub
 
     <Fact>
-    Public Sub Job3_ValidateReportsEachRowAndCreatesNothing()
+    Public Sub ValidateReportsEachRowAndCreatesNothing()
         Dim lstrLog As String = RunDataLoader(mstrCustomers & "Initech,,Active,Sales,Eve Editor,Sales/Ada Admin,Support,2026-05-01,14:00,2026-05-02 09:30,medium,north,yes,Widget,", True)
         Assert.EndsWith("> VALIDATION SUCCEEDED" & vbCrLf, lstrLog)
         Assert.Contains("000003 Initech,", lstrLog)
@@ -39,7 +39,7 @@ Public Class DataLoaderTests
     End Sub
 
     <Fact>
-    Public Sub Job4_LoadCreatesItemsWithConvertedValuesAndLinks()
+    Public Sub LoadCreatesItemsWithConvertedValuesAndLinks()
         Dim lstrLog As String = RunDataLoader(mstrCustomers & _
             "Initech,,Active,Sales,Eve Editor,Sales/Ada Admin,Support,2026-05-01,14:00,2026-05-02 09:30,medium,north,yes,Widget|Quantity=3||Product\Gadget,Nothing here" & vbCrLf & _
             "Umbrella,Archive,,,,,,,,,,,no,Installation,", False)
@@ -69,7 +69,7 @@ Public Class DataLoaderTests
     End Sub
 
     <Fact>
-    Public Sub Job5_VersionHeaderPassesAndRowsAreRefused()
+    Public Sub VersionHeaderPassesAndRowsAreRefused()
         Dim lstrLog As String = RunDataLoader("$$VERSION,Product" & vbCrLf & "FLD:A$CIVCIID,Version" & vbCrLf & "CI:000003,2", False)
         Assert.Contains("> Can't process versions yet - sorry", lstrLog)
         Assert.EndsWith("> LOAD FAILED" & vbCrLf, lstrLog)
@@ -78,7 +78,7 @@ Public Class DataLoaderTests
     End Sub
 
     <Fact>
-    Public Sub Job6_LoadUsersWithFlagsAndMemberships()
+    Public Sub LoadUsersWithFlagsAndMemberships()
         Dim lstrLog As String = RunDataLoader("$$USER" & vbCrLf & _
             "jdoe,John,Doe,jd@example.com,True,,,secret,Member|Sales,Manager|GRP:SUPPORT" & vbCrLf & _
             "bad1,B,One,,maybe,,,," & vbCrLf & "bad2,B,Two,,,,,,Member|Nowhere" & vbCrLf & "bad3,B,Three,,,,,,Member", False, rblnContinue:=True)
@@ -95,7 +95,7 @@ Public Class DataLoaderTests
     End Sub
 
     <Fact>
-    Public Sub Job7_ControlAndHeaderErrorsStopTheRun()
+    Public Sub ControlAndHeaderErrorsStopTheRun()
         Assert.Contains("> Invalid Control Data specified" & vbCrLf & "Data type '$$THING' not recognised", RunDataLoader("$$THING" & vbCrLf & "a", False))
         Assert.Contains("> Invalid Control Data specified" & vbCrLf & "Unexpected control data: extra", RunDataLoader("$$ITEM,Customer,extra", False))
         Assert.Contains("> Invalid Control Data specified" & vbCrLf & "Invalid Item Type specified: Planet", RunDataLoader("$$ITEM,Planet", False))
@@ -106,7 +106,7 @@ Public Class DataLoaderTests
     End Sub
 
     <Fact>
-    Public Sub Job8_ClearLogEmptiesIt()
+    Public Sub ClearLogEmptiesIt()
         Assert.NotEqual("", RunDataLoader("$$USER", True))
         Dim lzForm As Form_DataLoader = OpenForm(Of Form_DataLoader)()
         FindControl(Of Button)(lzForm, "cmdClearLog").PerformClick()

@@ -19,7 +19,7 @@ Public Class HostExampleTests
     End Function
 
     <Fact>
-    Public Sub Job1_DataLoaderIsOfferedToAdministratorsAndItsMembersAndOpensAtInfo()
+    Public Sub DataLoaderIsOfferedToAdministratorsAndItsMembersAndOpensAtInfo()
         For Each lstrUserid As String In {"viewer", "editor", "loader", "admin"}
             Dim lzItem As ToolStripMenuItem = MenuItem(New Form_Host(Program.FindUser(lstrUserid)), "Data Management", "Data Loader")
             Assert.Equal(lstrUserid = "loader" OrElse lstrUserid = "admin", lzItem.Enabled)
@@ -36,7 +36,7 @@ Public Class HostExampleTests
     End Sub
 
     <Fact>
-    Public Sub Job2_LoadAndValidateNeedAPath()
+    Public Sub LoadAndValidateNeedAPath()
         Form_DataLoader.Display()
         Dim lzForm As Form_DataLoader = OpenForm(Of Form_DataLoader)()
         Dim lzPath As TextBox = FindControl(Of TextBox)(lzForm, "txtFilepath")
@@ -48,7 +48,7 @@ Public Class HostExampleTests
     End Sub
 
     <Fact>
-    Public Sub Job9_DataEditorIsOfferedForOneItemTypeToAdministratorsAndItsMembers()
+    Public Sub DataEditorIsOfferedForOneItemTypeToAdministratorsAndItsMembers()
         Dim lzCases(,) As Object = {{"admin", New Integer() {0, 1}, True}, {"editor", New Integer() {0, 1}, True}, {"viewer", New Integer() {0, 1}, False}, _
                                      {"admin", New Integer() {0, 2}, False}, {"admin", New Integer() {2, 3}, True}, {"admin", New Integer() {3, 4}, False}}
         For liCase As Integer = 0 To lzCases.GetUpperBound(0)
